@@ -52,7 +52,7 @@ Friend Class FreqLex
     ''' <remarks></remarks>
     Public Sub New(Optional ByVal enableFrequencies As Boolean = False)
         MyBase.New(128)
-        If enableFrequencies Then EnableFrequencies()
+        If enableFrequencies Then Me.EnableFrequencies()
     End Sub
 
 

@@ -42,6 +42,19 @@ Friend Class UserDic
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' Deletes the selected words from the user texts, rebuilds the user model from what is left
+    ''' and lists the user vocabulary again.
+    ''' </summary>
+    Private Sub btnRemove_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        Dim Selected(lstVocab.SelectedItems.Count - 1) As String
+        lstVocab.SelectedItems.CopyTo(Selected, 0)
+        mPredictor.UP.UTM.ReplaceWords(Selected)
+        mPredictor.RecalcUP()
+        lstVocab.Items.Clear()
+        FillList(mPredictor)
+    End Sub
+
     Public Sub FillList(ByRef mPredictor As SWpredictor)
         Vocab = mPredictor.GetUserVocabulary
         For m = 0 To Vocab.Length - 1
