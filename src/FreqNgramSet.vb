@@ -186,7 +186,7 @@ Friend Class FreqNgramSet
             ' suffix.
             wStream.Write(mSuffixes.Length)
             For i As Integer = 0 To mSuffixes.Length - 1
-                wStream.Write("    {" & Unigrams(mSuffixes.GetID(i)) & "}")
+                wStream.Write("    {" & Unigrams.Item(mSuffixes.GetID(i)) & "}")
                 wStream.WriteLine(" " & mSuffixes.GetFreq(i))
             Next
         Next

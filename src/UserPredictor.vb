@@ -269,13 +269,13 @@ Partial Friend Class UserPredictor
 
     Default Public ReadOnly Property GetFreqbyWord(ByVal Word As String) As Integer
         Get
-            Return CType(LanguageModel.Unigrams.Item(LanguageModel.Unigrams.IndexOf(Word)), Integer)
+            Return CType(LanguageModel.Unigrams(LanguageModel.Unigrams.IndexOf(Word)), Integer)
         End Get
     End Property
 
     Public ReadOnly Property GetFreqbyID(ByVal ID As Integer) As Integer
         Get
-            Return CType(LanguageModel.Unigrams.Item(ID), Integer)
+            Return CType(LanguageModel.Unigrams(ID), Integer)
         End Get
     End Property
 
