@@ -201,7 +201,7 @@ Friend Class SWpredictor
         UP2SWLookup = New Hashtable
         SW2UPLookup = New Hashtable
         For i As Integer = 0 To UP.LanguageModel.Unigrams.GetCount - 1
-            Dim Uword As String = UP.LanguageModel.Unigrams(i)
+            Dim Uword As String = UP.LanguageModel.Unigrams.Item(i)
             Dim j As Integer = LanguageModel.Unigrams.IndexOf(Uword)
             ' j is -1 for a user word that has no base entry. IntegrateUPprobs skips such entries.
             UP2SWLookup.Add(i, j)
@@ -268,8 +268,7 @@ Friend Class SWpredictor
     End Sub
     Public Sub SaveUP()
         If Not UP Is Nothing Then
-            UP.LanguageModel.SaveBin(UserLMBinPath)
-            UP.LanguageModel.SaveTxT(UserTextPath)
+            UP.Save()
         End If
     End Sub
     Public Sub ResetUP()
@@ -513,7 +512,7 @@ Friend Class SWpredictor
         VocSize = mSemPredictor.LanguageModel.Unigrams.GetCount
         ReDim Sem2SWLookup(VocSize - 1) 'Initialisation needed depending on the dimensions in the SemPredictor
         For i As Integer = 0 To VocSize - 1
-            Dim SWord As String = mSemPredictor.LanguageModel.Unigrams(i)
+            Dim SWord As String = mSemPredictor.LanguageModel.Unigrams.Item(i)
             Dim j As Integer = LanguageModel.Unigrams.IndexOf(SWord)
             Sem2SWLookup(i) = j
         Next
@@ -523,7 +522,7 @@ Friend Class SWpredictor
         VocSize = LanguageModel.Unigrams.GetCount
         ReDim SW2SemLookup(VocSize - 1) 'Initialisation needed depending on the dimensions in the SemPredictor
         For i As Integer = 0 To VocSize - 1
-            Dim SWord As String = LanguageModel.Unigrams(i)
+            Dim SWord As String = LanguageModel.Unigrams.Item(i)
             Dim j As Integer = mSemPredictor.LanguageModel.Unigrams.IndexOf(SWord)
             SW2SemLookup(i) = j
         Next
