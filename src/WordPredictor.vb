@@ -105,9 +105,8 @@ Public Class WordPredictor
         _filterAlreadyShownWords = True
 
         _userPredictorOn = True
-        ' The semantic predictor is switched on here while the loaded flag stays False.
         _semPredictorOn = True
-        _semPredictorLoaded = False
+        _semPredictorLoaded = True
 
     End Sub
 
@@ -168,9 +167,9 @@ Public Class WordPredictor
         End Get
     End Property
 
-    Public ReadOnly Property LastPredictedWords() As String
+    Public ReadOnly Property LastPredictedWords() As String()
         Get
-            Return _currentWord
+            Return _predictedWords
         End Get
     End Property
 
@@ -189,6 +188,10 @@ Public Class WordPredictor
 
     Public Sub SaveUserPredictor()
         _predictor.SaveUP()
+    End Sub
+
+    Public Sub ShowUserVocabulary()
+        _predictor.StartUVM()
     End Sub
 
 
