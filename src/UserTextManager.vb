@@ -73,11 +73,13 @@ Friend Class UserTextManager
 
     Public Sub Save()
         ' Once loaded, Text holds the file contents too and overwrites the file. Otherwise only
-        ' this session's text is appended, so the file's contents are kept.
+        ' this session's text is appended, so the file's contents are kept, and it is dropped from
+        ' Text so that neither a later Save nor Load adds it twice.
         If Loaded Then
             SaveUserText(UserTextPath, Text, False)
         Else
             SaveUserText(UserTextPath, Text, True)
+            Text = ""
         End If
     End Sub
 
