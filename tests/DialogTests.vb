@@ -1,0 +1,44 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports WordPredictor
+
+Public Class DialogTests
+    <Fact>
+    Sub UserVocabularyDialogListsAndRemovesUserWords()
+        Dim Files As New ModelFiles()
+        Dim Predictor = Files.NewPredictor()
+        Predictor.FilterAlreadyShownWords = False
+        For i As Integer = 1 To 3
+            Predictor.Predict("le zorglub ", 3)
+            Predictor.Predict("le zorglub dort ", 3)
+            Predictor.Predict("le zoulou ", 3)
+            Predictor.Predict("le zoulou dort ", 3)
+            Predictor.Predict(". ", 3)
+        Next
+        Predictor.SaveUserPredictor()
+
+        Dim Listed, Left As String()
+        Dim Driver As New Timer With {.Interval = 200}
+        AddHandler Driver.Tick,
+            Sub()
+                Driver.Stop()
+                Dim Dialog = Application.OpenForms.OfType(Of UserDic).Single
+                Listed = Dialog.lstVocab.Items.Cast(Of String).ToArray
+                Dialog.lstVocab.SelectedItem = "zoulou"
+                UserModelTests.CloseNextMessageBox()
+                Dialog.ctlRemove.PerformClick()
+                Left = Dialog.lstVocab.Items.Cast(Of String).ToArray
+                Dialog.ctlClose.PerformClick()
+            End Sub
+        Driver.Start()
+        Predictor.ShowUserVocabulary()
+
+        Assert.Equal({"zorglub", "zoulou"}, Listed.OrderBy(Function(W) W))
+        Assert.Equal({"zorglub"}, Left)
+        Assert.Equal({"zorglub"}, Predictor.Predict("le zo", 3))
+        Predictor.SaveUserPredictor()
+        Dim Saved = IO.File.ReadAllText(Files.Texts)
+        Assert.Equal(3, Text.RegularExpressions.Regex.Matches(Saved, "zorglub").Count)
+        Assert.DoesNotContain("zoulou", Saved)
+    End Sub
+End Class
