@@ -53,8 +53,10 @@ Friend Class UserTextManager
             System.IO.File.Create(FilePath).Close()
         End If
         Dim wStream As New System.IO.StreamWriter(FilePath, False, System.Text.Encoding.GetEncoding(1252))
-        ' Opening with append off truncates the file, which leaves it empty.
+        ' Opening with append off truncates the file, which leaves it empty; the text held in
+        ' memory goes too, so a later Save does not write it back.
         wStream.Close()
+        Text = ""
     End Sub
 
 #End Region
