@@ -65,11 +65,15 @@ Public Class UserModelTests
         Predictor.FilterAlreadyShownWords = False
         Type(Predictor, 3, "le zorglub ", "le zorglub dort ")
         Predictor.SaveUserPredictor()
+        Type(Predictor, 3, "le zoulou ")
         CloseNextMessageBox()
         Predictor.ResetUserPredictor()
         Assert.Empty(Predictor.Predict("le zo", 3))
         Assert.Equal("", File.ReadAllText(Files.Texts))
         Assert.Equal(0, New FreqLM(Files.User, False).Unigrams.GetCount)
+        ' What was typed before the reset is not saved after it.
+        Predictor.SaveUserPredictor()
+        Assert.DoesNotContain("zoulou", File.ReadAllText(Files.Texts))
     End Sub
 
     <Fact>
@@ -93,16 +97,15 @@ Public Class UserModelTests
 
     <Fact>
     Sub UserModelSurvivesSaveAndLoad()
-        Dim Model As New FreqLM(Files.User, True)
         Dim UP As New UserPredictor(Files.User, Files.Texts)
         UP.Learn("le chat dort" & Environment.NewLine & "le chat mange")
         UP.LanguageModel.SaveBin(Files.User)
         Dim Loaded As New FreqLM(Files.User, False)
-        Assert.Equal({"le", "chat", "dort", "mange"}, Loaded.Unigrams.GetSortedItems.OrderBy(Function(W) Loaded.Unigrams.IndexOf(W)).ToArray)
+        Assert.Equal({"le", "chat", "dort", "mange"}, Loaded.Unigrams.Items.Take(Loaded.Unigrams.GetCount))
         Assert.Equal(2, Loaded.Unigrams(Loaded.Unigrams.IndexOf("chat")))
+        Assert.Equal(2, Loaded.Bigrams.GetSuffixFreqSum(Loaded.Bigrams.Item("le")))
         Dim Suffixes = Loaded.Trigrams.GetSuffixes("le chat")
         Assert.Equal(2, Suffixes.SuffixFreqSum)
-        Assert.Equal(Loaded.Unigrams.IndexOf("mange"), Suffixes.GetID(Suffixes.IndexOf(Loaded.Unigrams.IndexOf("mange"))))
-        Assert.Equal(2, Loaded.Bigrams.GetSuffixFreqSum(Loaded.Bigrams.Item("le")))
+        Assert.Equal(1, Suffixes.GetFreq(Suffixes.IndexOf(Loaded.Unigrams.IndexOf("mange"))))
     End Sub
 End Class
