@@ -30,7 +30,6 @@ Friend Class NgramSet
 
     Public Sub New()
         Context2ID = New Hashtable
-        ReDim Ngrams(-1)
     End Sub
 
     ''' <summary>

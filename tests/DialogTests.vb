@@ -8,13 +8,7 @@ Public Class DialogTests
         Dim Files As New ModelFiles()
         Dim Predictor = Files.NewPredictor()
         Predictor.FilterAlreadyShownWords = False
-        For i As Integer = 1 To 3
-            Predictor.Predict("le zorglub ", 3)
-            Predictor.Predict("le zorglub dort ", 3)
-            Predictor.Predict("le zoulou ", 3)
-            Predictor.Predict("le zoulou dort ", 3)
-            Predictor.Predict(". ", 3)
-        Next
+        UserModelTests.Type(Predictor, 3, "le zorglub ", "le zorglub dort ", "le zoulou ", "le zoulou dort ")
         Predictor.SaveUserPredictor()
 
         Dim Listed, Left As String()

@@ -6,7 +6,7 @@ Imports WordPredictor
 Public Class UserModelTests
     Private ReadOnly Files As New ModelFiles()
 
-    Private Shared Sub Type(ByVal Predictor As Global.WordPredictor.WordPredictor, ByVal Times As Integer, ByVal ParamArray Contexts() As String)
+    Friend Shared Sub Type(ByVal Predictor As Global.WordPredictor.WordPredictor, ByVal Times As Integer, ByVal ParamArray Contexts() As String)
         For i As Integer = 1 To Times
             For Each Context As String In Contexts
                 Predictor.Predict(Context, 3)
