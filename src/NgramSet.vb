@@ -63,8 +63,6 @@ Friend Class NgramSet
         End While
         Order = rStream.ReadInt32
         Count = rStream.ReadInt32
-        MaxSize = Count
-        Context2ID = New Hashtable
         ReDim Ngrams(Count - 1)
         For ContextID As Integer = 0 To Count - 1
             Context = rStream.ReadString
