@@ -81,10 +81,15 @@ Friend Class Arrays
 
         Dim name As String = typ.FullName
 
-        ' Get the position of the first left bracket, which marks the 
-        ' start of the array dimensions.
+        ' Get the position of the first left bracket that marks the start of the array
+        ' dimensions: the length of the innermost element type's name, since the brackets of
+        ' generic type arguments come before it.
 
-        Dim firstLeftBracket As Integer = name.IndexOf("["c)
+        Dim innermost As Type = typ
+        Do While innermost.IsArray
+            innermost = innermost.GetElementType()
+        Loop
+        Dim firstLeftBracket As Integer = innermost.FullName.Length
 
         ' Get the base type name.
 

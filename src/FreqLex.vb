@@ -84,8 +84,10 @@ Friend Class FreqLex
 
         If mFrequenciesEnabled Then
             mFrequencies = frqs
-            ' Derives the totals from the table, e.g. frqs {3, 0, 5} adds 8 to the sum and 2
-            ' to the observed count.
+            ' Derives the totals from the table, e.g. frqs {3, 0, 5} gives a sum of 8 and an
+            ' observed count of 2.
+            mFrequenciesSum = 0
+            mObservedCount = 0
             For i = 0 To frqs.Length - 1
                 mFrequenciesSum += frqs(i)
                 If frqs(i) > 0 Then mObservedCount += 1
@@ -119,7 +121,7 @@ Friend Class FreqLex
                         Optional ByRef added As Boolean = False) As Integer
         Dim id As Integer = MyBase.Add(item, added)
 
-        If mSorted AndAlso mSortOnFrequencies Then
+        If added AndAlso mSorted AndAlso mSortOnFrequencies Then
             Dim i As Integer = id
             mIndexToRank(id) = i
             mRankToIndex(i) = id
@@ -158,7 +160,7 @@ Friend Class FreqLex
 
     Public Sub ClearFrequencies()
         If mFrequenciesEnabled = False Then Return
-        mFrequencies = Nothing
+        ReDim mFrequencies(0 To Capacity - 1)
         mObservedCount = 0
         mFrequenciesSum = 0
     End Sub
@@ -326,8 +328,8 @@ Friend Class FreqLex
         Dim frqs As Integer() = GetSortedFrequencies()
 
         ' The copy renumbers IDs in rank order; ArrayList.Clone is shallow, so both lexicons
-        ' share the comment objects.
-        Return New FreqLex(items, frqs, mName, DirectCast(mComments.Clone, ArrayList))
+        ' share the comment objects. A lexicon without comments gives a copy without them.
+        Return New FreqLex(items, frqs, mName, If(mComments Is Nothing, Nothing, DirectCast(mComments.Clone, ArrayList)))
     End Function
 
 

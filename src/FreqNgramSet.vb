@@ -9,10 +9,15 @@ Friend Class FreqNgramSet
 
 #Region "Local Variables"
     ''' <summary>
-    ''' Indexed by context id. The array can be longer than Count, so slots at Count and beyond are
-    ''' spare capacity.
+    ''' Indexed by context id. The array can be longer than NextID, so slots at NextID and beyond
+    ''' are spare capacity.
     ''' </summary>
     Dim Ngrams() As SuffixList
+    ''' <summary>
+    ''' The id the next context gets. Unlike Count it does not go down when contexts are deleted,
+    ''' so a new context never takes the id of a live one.
+    ''' </summary>
+    Dim NextID As Integer
     ''' <summary>
     ''' Total frequency of the whole set. AddNgram never changes it; it is set by LoadNgrams or
     ''' FrequenciesSum and is reduced when contexts are deleted.
@@ -145,7 +150,7 @@ Friend Class FreqNgramSet
                 Suffixes.SetFreq(i, SuffixFreq)
             Next
 
-            ' Ids are reassigned in read order starting at the current Count. Context ids can
+            ' Ids are reassigned in read order starting at the current NextID. Context ids can
             ' therefore differ from the ones in use when the file was saved.
             AddNgram(Context, SuffixFreqSum, Suffixes)
         Next
@@ -245,7 +250,7 @@ Friend Class FreqNgramSet
     ''' total for the set.
     ''' </summary>
     Public Sub AddNgram(ByVal Context As String, ByVal FreqSum As Integer, ByVal Suffixes As SuffixList)
-        Dim ContextID As Integer = Count
+        Dim ContextID As Integer = NextID
         ' Grows the array by one slot at a time once the spare capacity is used up.
         If Ngrams.Length <= ContextID Then
             ReDim Preserve Ngrams(ContextID)
@@ -255,15 +260,19 @@ Friend Class FreqNgramSet
         ' Hashtable.Add throws on a duplicate context, so each context can be added only once.
         Context2ID.Add(Context, ContextID)
         Count += 1
+        NextID += 1
     End Sub
 #End Region
 
     Public Sub SetSuffixes(ByVal Context As String, ByVal mSuffixList As SuffixList)
         Dim ContextID As Integer
+        ' A context that is not in the set yet is added with these suffixes.
         If ContainsContext(Context) Then
             ContextID = CType(Context2ID.Item(Context), Integer)
+            Ngrams(ContextID) = mSuffixList
+        Else
+            AddNgram(Context, mSuffixList.SuffixFreqSum, mSuffixList)
         End If
-        Ngrams(ContextID) = mSuffixList
     End Sub
 
     Public Property FrequenciesSum() As Integer
@@ -284,9 +293,8 @@ Friend Class FreqNgramSet
         ' The keys are copied first because removing entries from Context2ID while enumerating its
         ' own key collection would throw.
         For Each mKey As String In New ArrayList(Context2ID.Keys)
-            ' Word is used as a regular expression, so every context containing a match is
-            ' removed, not only exact words.
-            If System.Text.RegularExpressions.Regex.IsMatch(mKey, Word) Then
+            ' Every context that holds Word as one of its words is removed.
+            If Array.IndexOf(mKey.Split(" "c), Word) >= 0 Then
                 Dim ContID As Integer = CType(Context2ID.Item(mKey), Integer)
                 Dim FreqSum As Integer = GetSuffixFreqSum(ContID)
                 ' Keeps the set total in step by subtracting the removed context's suffix sum.
@@ -298,7 +306,8 @@ Friend Class FreqNgramSet
     End Sub
 
     Public Sub DeleteWordInSuffixes(ByVal WordID As Integer)
-        For i As Integer = 0 To Ngrams.Length - 1
+        ' Only the ids given so far hold a suffix list; later slots are spare.
+        For i As Integer = 0 To NextID - 1
             Dim SuffList As SuffixList = Ngrams(i)
             For j As Integer = 0 To SuffList.Length - 1
                 If SuffList.GetID(j) = WordID Then

@@ -25,6 +25,7 @@ Friend Class ProbLex
 
         mProbabilities = probs
 
+        mObservedCount = 0
         For id As Int32 = 0 To probs.Length - 1
             If probs(id) > 0 Then mObservedCount += 1
         Next
@@ -50,9 +51,9 @@ Friend Class ProbLex
         Optional ByRef added As Boolean = False) As Integer
         Dim id As Int32 = MyBase.Add(item, added)
 
-        ' Gives the new ID a rank equal to itself, so the rank maps stay usable without sorting
-        ' again.
-        If mSorted AndAlso mSortOnProbabilities Then
+        ' Gives a new ID a rank equal to itself, so the rank maps stay usable without sorting
+        ' again; an item already there keeps its rank.
+        If added AndAlso mSorted AndAlso mSortOnProbabilities Then
             mIndexToRank(id) = id
             mRankToIndex(id) = id
         End If
@@ -134,7 +135,7 @@ Friend Class ProbLex
 
     ''' <summary>
     ''' The copy's IDs follow the current ranks, so in the copy ID and rank are the same. The
-    ''' comment list is a shallow clone.
+    ''' comment list is a shallow clone, or Nothing when this lexicon has none.
     ''' </summary>
     Public Function GetSortedCopy() As ProbLex
         If Not mSorted Then Throw New Exception("Sort not initialised.")
@@ -142,7 +143,7 @@ Friend Class ProbLex
         Dim words() As String = GetSortedItems()
         Dim probs() As Single = GetSortedProbabilities()
 
-        Dim items As New ProbLex(words, probs, mName, CType(mComments.Clone, ArrayList))
+        Dim items As New ProbLex(words, probs, mName, If(mComments Is Nothing, Nothing, CType(mComments.Clone, ArrayList)))
 
         Return items
     End Function

@@ -49,7 +49,7 @@ Friend Class StringDic
 
    ' Construction
    Public Sub New(Optional capacity As Integer = 128)
-      ' Add grows by doubling, so a zero capacity would stay zero.
+      ' Add grows by doubling, and from 1 when a TrimToSize has left the capacity at 0.
       If capacity <= 0 Then Throw New ArgumentOutOfRangeException("capacity")
       Init(capacity)
    End Sub
@@ -172,7 +172,8 @@ Friend Class StringDic
          Return mCapacity
       End Get
       Set(value As Integer)
-         If value = mCapacity Then Return
+         ' An empty items array asks for 0 slots, which must still allocate the arrays.
+         If value = mCapacity AndAlso mItems IsNot Nothing Then Return
          ' Shrinking below mCount would drop stored words.
          If value < mCount Then Throw New ArgumentOutOfRangeException("Value")
          mCapacity = value
@@ -432,15 +433,17 @@ Friend Class StringDic
     Protected Overridable Sub RefreshSortOnItemAdd(item As String, index As Integer)
         Dim idx As Integer
         Dim newRank As Integer
-        ' The new item is taken to sit at the last rank, GetCount - 1, which is why OnItemAdd runs
-        ' after mCount is incremented.
+        ' The new item is put at the last rank, GetCount - 1, which is why OnItemAdd runs after
+        ' mCount is incremented; the search starts with the rank before it.
         Dim oldRank As Integer = GetCount - 1
-        Dim rank As Integer = oldRank
+        Dim rank As Integer = oldRank - 1
+        mRankToIndex(oldRank) = index
+        mIndexToRank(index) = oldRank
 
         ' Recherche du rang du nouvel item
         Do While rank >= 0
             idx = mRankToIndex(rank)
-            If item > mItems(idx) Then Exit Do
+            If (item > mItems(idx)) Xor mSortDescending Then Exit Do
             rank -= 1
         Loop
         rank += 1
@@ -496,7 +499,7 @@ Friend Class StringDic
             mTree.mNodes(node).FirstChild = -index - 1
 
             ' Insertion dans la liste de données
-            If index >= Capacity Then Capacity *= 2
+            If index >= Capacity Then Capacity = Math.Max(Capacity * 2, 1)
             mItems(index) = item
 
             ' Mise à jour de la liste
@@ -519,8 +522,8 @@ Friend Class StringDic
 
       ' Verification des arguments
       If items Is Nothing Then Throw New ArgumentNullException("items")
-      ' An empty items array fails this check.
-      If startIndex < 0 OrElse startIndex >= items.Length Then Throw New ArgumentOutOfRangeException("startIndex")
+      ' A startIndex equal to the length adds nothing, so an empty items array passes.
+      If startIndex < 0 OrElse startIndex > items.Length Then Throw New ArgumentOutOfRangeException("startIndex")
       ' -1 means to the end: with 5 items and startIndex 2, indexes 2 to 4 are added.
       If count < 0 Then count = items.Length - startIndex
       If startIndex + count > items.Length Then Throw New ArgumentOutOfRangeException("count")

@@ -99,7 +99,7 @@ Protected Friend Structure TreeNode    ' 12 o
     ' Position premier fis
     Public Property FirstChild(index As Integer) As Integer
         Get
-            If index < 0 OrElse index > mCount Then Throw New ArgumentOutOfRangeException("index")
+            If index < 0 OrElse index >= mCount Then Throw New ArgumentOutOfRangeException("index")
             Return mNodes(index).FirstChild
         End Get
         Set(Value As Integer)
@@ -110,7 +110,7 @@ Protected Friend Structure TreeNode    ' 12 o
     ' Position frère suivant
     Public ReadOnly Property NextBrother(index As Integer) As Integer
         Get
-            If index < 0 OrElse index > mCount Then Throw New ArgumentOutOfRangeException("index")
+            If index < 0 OrElse index >= mCount Then Throw New ArgumentOutOfRangeException("index")
             Return mNodes(index).NextBrother
         End Get
     End Property
@@ -308,9 +308,9 @@ Protected Friend Structure TreeNode    ' 12 o
       ' Si le noeud de start n'a pas d'enfants, on traite directement le cas
       nextNode = mNodes(startNode).FirstChild
       If nextNode <= 0 Then
-        If mNodes(nextNode).Id = id Then
+        If mNodes(startNode).Id = id Then
           ReDim nodes(0)
-          nodes(0) = nextNode
+          nodes(0) = startNode
           Return nodes
         Else
           Return New Integer() {}
@@ -446,16 +446,16 @@ Protected Friend Structure TreeNode    ' 12 o
 
     Public Sub SaveBin(fileName As String)
         ' FileMode.Create overwrites an existing file.
-        Dim stream As New BinaryWriter(New FileStream(fileName, FileMode.Create))
-        SaveBin(stream)
-        stream.Close()
+        Using stream As New BinaryWriter(New FileStream(fileName, FileMode.Create))
+            SaveBin(stream)
+        End Using
     End Sub
 
     Public Shared Function LoadBin(fileName As String, Optional data As Tree = Nothing) As Tree
         ' FileMode.Open requires the file to exist.
-        Dim stream As New BinaryReader(New FileStream(fileName, FileMode.Open))
-        data = LoadBin(stream, data)
-        stream.Close()
+        Using stream As New BinaryReader(New FileStream(fileName, FileMode.Open))
+            data = LoadBin(stream, data)
+        End Using
         Return data
     End Function
 End Class
