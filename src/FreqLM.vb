@@ -115,104 +115,104 @@ Friend Class FreqLM : Inherits LM
     End Sub
 
     Public Sub LoadBin(ByVal Filename As String)
-        Dim RED As New BinaryReader(New FileStream(Filename, FileMode.Open))
+        Using RED As New BinaryReader(New FileStream(Filename, FileMode.Open))
 
-        ' Header of four Int32 values, in the order SaveBin writes them: model order, then
-        ' unigram, bigram and trigram counts, which also size the new sets.
-        MaxOrder = RED.ReadInt32
-        UniFreq = RED.ReadInt32
-        BiFreq = RED.ReadInt32
-        TriFreq = RED.ReadInt32
+            ' Header of four Int32 values, in the order SaveBin writes them: model order, then
+            ' unigram, bigram and trigram counts, which also size the new sets.
+            MaxOrder = RED.ReadInt32
+            UniFreq = RED.ReadInt32
+            BiFreq = RED.ReadInt32
+            TriFreq = RED.ReadInt32
 
-        Init(MaxOrder, UniFreq, BiFreq, TriFreq)
+            Init(MaxOrder, UniFreq, BiFreq, TriFreq)
 
-        ' A section is read only when its header count is above 0.
-        If UniFreq > 0 Then
-            Unigrams.LoadUnigrams(RED)
-        End If
+            ' A section is read only when its header count is above 0.
+            If UniFreq > 0 Then
+                Unigrams.LoadUnigrams(RED)
+            End If
 
-        If BiFreq > 0 Then
-            Bigrams.LoadNgrams(RED)
-        End If
+            If BiFreq > 0 Then
+                Bigrams.LoadNgrams(RED)
+            End If
 
-        If TriFreq > 0 Then
-            Trigrams.LoadNgrams(RED)
-        End If
+            If TriFreq > 0 Then
+                Trigrams.LoadNgrams(RED)
+            End If
 
-        RED.Close()
+        End Using
     End Sub
 
     Public Sub SaveBin(ByVal Filename As String)
-        Dim WRITER As New BinaryWriter(New FileStream(Filename, FileMode.Create))
-        WRITER.Write(MaxOrder)
-        ' Header counts are GetCount values; a missing set writes 0 so LoadBin skips its
-        ' section.
-        WRITER.Write(Unigrams.GetCount)
+        Using WRITER As New BinaryWriter(New FileStream(Filename, FileMode.Create))
+            WRITER.Write(MaxOrder)
+            ' Header counts are GetCount values; a missing set writes 0 so LoadBin skips its
+            ' section.
+            WRITER.Write(Unigrams.GetCount)
 
-        If Not Bigrams Is Nothing Then
-            WRITER.Write(Bigrams.GetCount)
-        Else
-            WRITER.Write(0)
-        End If
+            If Not Bigrams Is Nothing Then
+                WRITER.Write(Bigrams.GetCount)
+            Else
+                WRITER.Write(0)
+            End If
 
-        If Not Trigrams Is Nothing Then
-            WRITER.Write(Trigrams.GetCount)
-        Else
-            WRITER.Write(0)
-        End If
+            If Not Trigrams Is Nothing Then
+                WRITER.Write(Trigrams.GetCount)
+            Else
+                WRITER.Write(0)
+            End If
 
-        Unigrams.SaveUnigrams(WRITER)
+            Unigrams.SaveUnigrams(WRITER)
 
-        If Not Bigrams Is Nothing Then
-            Bigrams.SaveNgrams(WRITER)
-        End If
+            If Not Bigrams Is Nothing Then
+                Bigrams.SaveNgrams(WRITER)
+            End If
 
-        If Not Trigrams Is Nothing Then
-            Trigrams.SaveNgrams(WRITER)
-        End If
+            If Not Trigrams Is Nothing Then
+                Trigrams.SaveNgrams(WRITER)
+            End If
 
-        If Not Quadrigrams Is Nothing Then
-            Quadrigrams.SaveNgrams(WRITER)
-        End If
+            If Not Quadrigrams Is Nothing Then
+                Quadrigrams.SaveNgrams(WRITER)
+            End If
 
-        If Not Quintigrams Is Nothing Then
-            Quintigrams.SaveNgrams(WRITER)
-        End If
+            If Not Quintigrams Is Nothing Then
+                Quintigrams.SaveNgrams(WRITER)
+            End If
 
-        WRITER.Close()
+        End Using
     End Sub
 
 
     Public Sub SaveTxT(ByVal Filename As String)
-        Dim WRITER As New StreamWriter(New FileStream(Filename, FileMode.Create))
-        WRITER.WriteLine(MaxOrder & "-gram model")
-        ' Unlike the binary header, these lines hold occurrence totals (FrequenciesSum), with
-        ' -1 for an absent set.
-        WRITER.WriteLine("# Unigrams: " & Unigrams.FrequenciesSum)
+        Using WRITER As New StreamWriter(New FileStream(Filename, FileMode.Create))
+            WRITER.WriteLine(MaxOrder & "-gram model")
+            ' Unlike the binary header, these lines hold occurrence totals (FrequenciesSum), with
+            ' -1 for an absent set.
+            WRITER.WriteLine("# Unigrams: " & Unigrams.FrequenciesSum)
 
-        If Not Bigrams Is Nothing Then
-            WRITER.WriteLine("# Bigrams: " & Bigrams.FrequenciesSum)
-        Else
-            WRITER.WriteLine("# Bigrams: -1")
-        End If
+            If Not Bigrams Is Nothing Then
+                WRITER.WriteLine("# Bigrams: " & Bigrams.FrequenciesSum)
+            Else
+                WRITER.WriteLine("# Bigrams: -1")
+            End If
 
-        If Not Trigrams Is Nothing Then
-            WRITER.WriteLine("# Trigrams: " & Trigrams.FrequenciesSum)
-        Else
-            WRITER.WriteLine("# Trigrams: -1")
-        End If
+            If Not Trigrams Is Nothing Then
+                WRITER.WriteLine("# Trigrams: " & Trigrams.FrequenciesSum)
+            Else
+                WRITER.WriteLine("# Trigrams: -1")
+            End If
 
-        Unigrams.SaveTxTUnigrams(WRITER)
+            Unigrams.SaveTxTUnigrams(WRITER)
 
-        If Not Bigrams Is Nothing Then
-            Bigrams.SaveTxTNgrams(WRITER, Unigrams)
-        End If
+            If Not Bigrams Is Nothing Then
+                Bigrams.SaveTxTNgrams(WRITER, Unigrams)
+            End If
 
-        If Not Trigrams Is Nothing Then
-            Trigrams.SaveTxTNgrams(WRITER, Unigrams)
-        End If
+            If Not Trigrams Is Nothing Then
+                Trigrams.SaveTxTNgrams(WRITER, Unigrams)
+            End If
 
-        WRITER.Close()
+        End Using
     End Sub
 
     Public Sub ResizeUnigrams(ByVal Size As Integer)

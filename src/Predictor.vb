@@ -9,10 +9,14 @@ Friend Class Predictor
     Friend LanguageModel As LM 'the Language Model known by the Predictor
 
     ''' <summary>
-    ''' Parsed words never contain a space, so this start value never matches one and the first call
-    ''' always computes probabilities.
+    ''' The last whole word of the last computed context.
     ''' </summary>
     Friend LastWord As String = ". "   'used for resetting the probabilities
+    ''' <summary>
+    ''' The longest context of the last computed probabilities. Parsed contexts never end in a
+    ''' space, so this start value never matches one and the first call always computes them.
+    ''' </summary>
+    Friend LastContext As String = ". "
     Friend InitMaxOrder As Int32       'Should be greatest order of every Predictor Model
     Friend MaxOrder As Int32      'Maximum ngram order used by this Predictor Model
     Friend CheckSum As Single       'For debugging and checking the lambda values
@@ -53,7 +57,7 @@ Friend Class Predictor
         Next
         ' Subtracting 1 makes a set of scores that adds up to 1 read as 0, which is what the
         ' bounds test in GetWordsforContext checks for.
-        CheckSum -= 1
+        If Verbose Then CheckSum -= 1
     End Sub
 
 
@@ -95,9 +99,10 @@ Friend Class Predictor
         Dim mContexts(0) As String
         mContexts = ParseContext(Context, MaxOrder) 'extract list of ngram words
         Dim mContext As String = mContexts(0)
-        ' Only the last whole word is compared, so a change further back with the same last word
-        ' reuses the old scores.
-        If LastWord <> mContexts(1) Then 'only process if first context is different from last (to save cpu time)
+        ' The longest context is compared, so a change further back with the same last word
+        ' computes the scores again.
+        If LastContext <> mContexts(mContexts.Length - 1) Then 'only process if the context is different from last (to save cpu time)
+            LastContext = mContexts(mContexts.Length - 1)
             LastWord = mContexts(1)
             ProcessProbabilities(mContexts) 'calc all the probabilities
 
@@ -292,8 +297,12 @@ NextIteration:
             Return MaxOrder
         End Get
         Set(ByVal Value As Int32)
-            ' Values outside 1 to 5 are ignored without an error.
-            If Value > 0 And Value < 6 Then MaxOrder = Value
+            ' Values outside 1 to 5 are ignored without an error. A new order computes the scores
+            ' again at the next call.
+            If Value > 0 And Value < 6 Then
+                MaxOrder = Value
+                LastContext = ". "
+            End If
         End Set
     End Property
     Public ReadOnly Property GetInitMaxOrder() As Int32

@@ -97,9 +97,10 @@ Friend Class SWpredictor
         Dim ContextandPredWord(0) As String
         ContextandPredWord = ParseContext(Context, MaxOrder)
         Dim ContextWords As String = ContextandPredWord(0)
-        ' Probabilities are only recomputed when the last word changes; otherwise the previous
+        ' Probabilities are only recomputed when the context changes; otherwise the previous
         ' Probs are reused.
-        If LastWord <> ContextandPredWord(1) Then 'If Last Word has changed (not sure about this IF i.e. when we can assume that LastWord hasn't changed...)
+        If LastContext <> ContextandPredWord(ContextandPredWord.Length - 1) Then 'If the context has changed
+            LastContext = ContextandPredWord(ContextandPredWord.Length - 1)
             LastWord = ContextandPredWord(1)
             ' The word cache takes precedence, so the semantic cache (mode 1) is used only when
             ' the word cache is off or missing.
@@ -260,7 +261,6 @@ Friend Class SWpredictor
         For i As Integer = 0 To UP.LanguageModel.Unigrams.GetCount - 1
             SWID = CType(UP2SWLookup.Item(i), Integer)
             If SWID >= 0 Then
-                If Probs(SWID) = 0 Then Probs(SWID) = Probs(SWID) + LambdaUser * UP.Probs(i)
                 Probs(SWID) = Probs(SWID) + LambdaUser * UP.Probs(i)
                 ProbSum += LambdaUser * UP.Probs(i)
             End If
@@ -603,19 +603,20 @@ Friend Class SWpredictor
         ' The file holds one lambda per line, in semantic unigram order. A file with more lines
         ' than that vocabulary throws, and LoadSemPredictor then falls back to mode 0.
         ReDim SemLambdas(mSemPredictor.LanguageModel.Unigrams.GetCount - 1)
-        Dim MyStreamReader As New System.IO.StreamReader(Filename)
-        Do While MyStreamReader.Peek <> -1
-            ReadLine = MyStreamReader.ReadLine
-            ' CSng uses the current culture, so the decimal separator in the file must match it.
-            Lambda = CSng(ReadLine)
-            Lambda -= ConstMin
-            ' Each lambda is clamped to [0, 0.5].
-            If Lambda < 0 Then Lambda = 0
-            If Lambda > ConstMax Then Lambda = ConstMax
-            If Lambda > 1 Then Lambda = 1
-            SemLambdas(i) = Lambda
-            i += 1
-        Loop
+        Using MyStreamReader As New System.IO.StreamReader(Filename)
+            Do While MyStreamReader.Peek <> -1
+                ReadLine = MyStreamReader.ReadLine
+                ' CSng uses the current culture, so the decimal separator in the file must match it.
+                Lambda = CSng(ReadLine)
+                Lambda -= ConstMin
+                ' Each lambda is clamped to [0, 0.5].
+                If Lambda < 0 Then Lambda = 0
+                If Lambda > ConstMax Then Lambda = ConstMax
+                If Lambda > 1 Then Lambda = 1
+                SemLambdas(i) = Lambda
+                i += 1
+            Loop
+        End Using
     End Sub
     Public Sub ResetContextVector()
         mSemPredictor.ResetContextVector()

@@ -27,6 +27,15 @@ Public Class PredictionTests
     End Sub
 
     <Fact>
+    Sub ChecksumWarningStaysQuietWhenNotVerbose()
+        Dim Model As New Predictor(Files.Base) With {.Verbose = False}
+        Dim Closer = UserModelTests.CloseNextMessageBox()
+        Model.GetWordsforContext("le ", 3)
+        Assert.True(Closer.Enabled, "A message box was shown.")
+        Closer.Stop()
+    End Sub
+
+    <Fact>
     Sub ConstructorRejectsMissingNamesAndFilesAndUnreadableModels()
         Assert.Throws(Of ArgumentNullException)(Function() New Global.WordPredictor.WordPredictor("", Files.User, Files.Texts))
         Assert.Throws(Of FileNotFoundException)(Function() New Global.WordPredictor.WordPredictor(Files.Base & ".none", Files.User, Files.Texts))

@@ -16,9 +16,10 @@ Public Class UserModelTests
     End Sub
 
     ''' <summary>
-    ''' Closes the next message box shown on this thread.
+    ''' Closes the next message box shown on this thread. The timer returned stops once it has
+    ''' closed one.
     ''' </summary>
-    Friend Shared Sub CloseNextMessageBox()
+    Friend Shared Function CloseNextMessageBox() As Timer
         Dim Closer As New Timer With {.Interval = 100}
         AddHandler Closer.Tick, Sub()
                                     For Each Form As Form In Application.OpenForms
@@ -30,7 +31,8 @@ Public Class UserModelTests
                                     Next
                                 End Sub
         Closer.Start()
-    End Sub
+        Return Closer
+    End Function
 
     <Fact>
     Sub UserPredictorOnLearnsTypedWordsAndOffLearnsNothing()
