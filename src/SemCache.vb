@@ -54,27 +54,28 @@ Friend Class SemCache
     Public Function LoadStoplist(ByVal Filename As String, ByVal Encoding As System.Text.Encoding) As Hashtable
         Dim Temp As String
         Dim SList As New Hashtable
-        Dim StopS As New System.IO.StreamReader(Filename, Encoding)
-        Do While StopS.Peek <> -1
-            Temp = StopS.ReadLine()
-            If Temp <> "" Then
-                Dim lTemp As String = Temp.Trim
-                If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
-                Temp = UCfirst(lTemp)
-                If Not SList.ContainsKey(Temp) Then SList.Add(Temp, "1")
-            End If
-        Loop
+        Using StopS As New System.IO.StreamReader(Filename, Encoding)
+            Do While StopS.Peek <> -1
+                Temp = StopS.ReadLine()
+                If Temp <> "" Then
+                    Dim lTemp As String = Temp.Trim
+                    If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
+                    Temp = UCfirst(lTemp)
+                    If Not SList.ContainsKey(Temp) Then SList.Add(Temp, "1")
+                End If
+            Loop
+        End Using
         Return SList
     End Function
 
     ''' <summary>
-    ''' Words of one character are returned unchanged.
+    ''' A word of one character is returned in uppercase.
     ''' </summary>
     Public Function UCfirst(ByVal Word As String) As String 'first letter of word is in uppercase
         Dim prov, rest, temp As String
 
         temp = Word
-        If temp.Length > 1 Then
+        If temp.Length > 0 Then
             prov = temp.Substring(0, 1).ToUpper
             rest = temp.Substring(1, Word.Length - 1)
             temp = prov + rest
@@ -224,18 +225,19 @@ Friend Class SemCache
 
     Public Sub ReadInNN(ByVal Filename As String, ByVal Sem2SW As Hashtable)
         Dim SList As New Hashtable
-        Dim NNS As New System.IO.StreamReader(Filename, System.Text.Encoding.GetEncoding(1252))
         Dim Temp As String
 
-        Do While NNS.Peek <> -1
-            Temp = NNS.ReadLine()
-            If Temp <> "" Then
-                Dim lTemp As String = Temp.Trim
-                If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
-                Temp = UCfirst(Temp)
-                If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
-            End If
-        Loop
+        Using NNS As New System.IO.StreamReader(Filename, System.Text.Encoding.GetEncoding(1252))
+            Do While NNS.Peek <> -1
+                Temp = NNS.ReadLine()
+                If Temp <> "" Then
+                    Dim lTemp As String = Temp.Trim
+                    If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
+                    Temp = UCfirst(lTemp)
+                    If Not SList.ContainsKey(Temp) Then SList.Add(Temp, "1")
+                End If
+            Loop
+        End Using
     End Sub
 
     Public Function ParseNNLine(ByVal Line As String, ByRef key As String) As Hashtable
@@ -251,12 +253,13 @@ Friend Class SemCache
         Word = Line.Substring(0, Pos - 1)
         key = Word
         Line = Line.Substring(Pos + 1)
-        Temp = Line.Split(" "c)
+        ' Split at each space that is followed by "word - ", so each item is "word - distance".
+        Temp = System.Text.RegularExpressions.Regex.Split(Line, " (?=\S+ - )")
         For Cpt = 1 To Temp.Length - 1
             Pos = Temp(Cpt).IndexOf(" - ")
             If Pos > 0 Then
                 Word = Temp(Cpt).Substring(0, Pos)
-                Distance = Temp(Cpt).Substring(Pos)
+                Distance = Temp(Cpt).Substring(Pos + 3)
                 HTable.Add(Word, Distance)
             End If
         Next

@@ -44,13 +44,14 @@ Class SemPredictor
 
             If Sem2SWLookup(i) >= 0 Then
                 Probs(i) = SemObject.CalcProb(i)
-                ' Raising to ContrastFactor sharpens differences: with 4, scores 0.5 and 0.9
-                ' become 0.0625 and 0.6561. An even factor also turns a negative score positive,
-                ' so the check below only acts for odd factors.
-                Probs(i) = Math.Pow(Probs(i), ContrastFactor)
+                ' Negative scores are cut to 0 before the power, since an even factor would turn
+                ' them positive.
                 If Probs(i) < 0 Then
                     Probs(i) = 0.0
                 End If
+                ' Raising to ContrastFactor sharpens differences: with 4, scores 0.5 and 0.9
+                ' become 0.0625 and 0.6561.
+                Probs(i) = Math.Pow(Probs(i), ContrastFactor)
                 Sumprobs += Probs(i)
                 ' Values here are never below 0, so MinCos stays 0.
                 If Probs(i) < MinCos Then
@@ -73,9 +74,8 @@ Class SemPredictor
             Next i
         Else 'happens, e. g. if context vector deallocated 
             For i = 0 To numVecs - 1
-                ' The fallback fills every entry, excluded ones too. With 80000 entries each gets
-                ' 1/79999, so CheckSum comes to about 1.0000125.
-                Probs(i) = 1 / (numVecs - 1)
+                ' The fallback shares 1 evenly among the included entries; excluded ones get 0.
+                If Sem2SWLookup(i) >= 0 Then Probs(i) = 1 / idx Else Probs(i) = 0.0
                 CheckSum += Probs(i)
             Next i
         End If
@@ -142,14 +142,13 @@ Class SemPredictor
         Dim NNBest() As Integer = GetBestIDs(numNN, "", Nothing, -1)
         Dim Buffer As String = ""
 
-        ' Index 0 is left out, yet the sum is divided by numNN: for numNN 10, nine values are
-        ' summed and divided by 10.
+        ' Index 0, the word itself, is left out, so the mean is over the numNN - 1 others.
         For idx = 1 To numNN - 1
             Buffer &= idx & ". " & NN(idx) & " (" & Probs(NNBest(idx)) & ")" & Environment.NewLine
             Density += Probs(NNBest(idx))
         Next idx
         Buffer &= Environment.NewLine
-        Dim retval As Single = Density / numNN
+        Dim retval As Single = Density / (numNN - 1)
         Buffer &= " Density for " & Word & ": " & retval
         Return Buffer
     End Function

@@ -98,31 +98,33 @@ Class SibySem
 
     Public Sub LoadWords(ByVal Filename As String, ByVal Encoding As System.Text.Encoding)
         Dim i As Integer = 0
-        Dim Reader As StreamReader = New StreamReader(Filename, Encoding)
-        Do Until (Reader.Peek = -1)
-            Dim tmp As String = Reader.ReadLine
-            ' Offsets count distinct lines only, so after a repeated line later words take the
-            ' next free offset, not their line number. More than numVecs distinct lines overflow
-            ' Words.
-            If Not Word2Offset.ContainsKey(tmp) Then
-                Word2Offset.Add(tmp, i)
-                Words(i) = tmp
-                i += 1
-            End If
-        Loop
+        Using Reader As StreamReader = New StreamReader(Filename, Encoding)
+            Do Until (Reader.Peek = -1)
+                Dim tmp As String = Reader.ReadLine
+                ' Offsets count distinct lines only, so after a repeated line later words take the
+                ' next free offset, not their line number. More than numVecs distinct lines overflow
+                ' Words.
+                If Not Word2Offset.ContainsKey(tmp) Then
+                    Word2Offset.Add(tmp, i)
+                    Words(i) = tmp
+                    i += 1
+                End If
+            Loop
+        End Using
 
     End Sub
     Public Sub LoadSingVals(ByVal Filename As String, ByVal Encoding As System.Text.Encoding)
         Dim i As Integer = 0
         Dim values(numDims - 1) As Single
-        Dim Reader As StreamReader = New StreamReader(Filename, Encoding)
-        Do Until (Reader.Peek = -1)
-            Dim tmp As String = Reader.ReadLine
-            ' One value per line, parsed by CSng with the current culture; more than numDims lines
-            ' overflow values.
-            values(i) = CSng(tmp)
-            i += 1
-        Loop
+        Using Reader As StreamReader = New StreamReader(Filename, Encoding)
+            Do Until (Reader.Peek = -1)
+                Dim tmp As String = Reader.ReadLine
+                ' One value per line, parsed by CSng with the current culture; more than numDims lines
+                ' overflow values.
+                values(i) = CSng(tmp)
+                i += 1
+            Loop
+        End Using
         SingVals = New Vector(values, -1)
     End Sub
 
@@ -131,8 +133,8 @@ Class SibySem
     End Function
 
     Public Function GetVecforWord(ByVal Word As String) As Vector
-        ' An unknown word yields Nothing from the Hashtable, which CInt turns into 0, so row 0 is
-        ' returned instead of an error.
+        ' An unknown word gives Nothing.
+        If Not Word2Offset.ContainsKey(Word) Then Return Nothing
         Dim Pos As Integer = CInt(Word2Offset.Item(Word))
         Dim Vec As Vector = Vectors(Pos)
         Return Vec
@@ -178,6 +180,8 @@ Class SibySem
             NewVector = NullVector
         End If
 
+        ' A new context starts from an empty cache, so the words before it drop out.
+        If NewContext Then mCache = New Cache(ContextSize, "")
         CacheID = mCache.AddToCache(Word, WordID)
 
         ' On a new context the vector of the word is assigned without copying or normalizing.

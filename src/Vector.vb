@@ -137,7 +137,7 @@ Class Vector
         Dim NewVector As New Vector(mNumDims)
         ' When the divisor is 0 every field of the copy is set to 0; the source vector is never
         ' changed.
-        Dim VectorLength As Integer = CInt(VLength)
+        Dim VectorLength As Double = VLength()
         For ctr = 0 To NewVector.NumDims - 1
             If VectorLength <> 0 Then
                 NewVector.Fields(ctr) = Fields(ctr) / VectorLength
