@@ -13,9 +13,9 @@ Partial Class UserDic
         MyBase.Dispose(disposing)
     End Sub
     Friend WithEvents lstVocab As System.Windows.Forms.ListBox
-    Friend WithEvents ctlHeader As System.Windows.Forms.Label
-    Friend WithEvents ctlClose As System.Windows.Forms.Button
-    Friend WithEvents ctlRemove As System.Windows.Forms.Button
+    Friend WithEvents lblHeader As System.Windows.Forms.Label
+    Friend WithEvents btnClose As System.Windows.Forms.Button
+    Friend WithEvents btnRemove As System.Windows.Forms.Button
 
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
@@ -25,20 +25,20 @@ Partial Class UserDic
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.ctlHeader = New System.Windows.Forms.Label
+        Me.lblHeader = New System.Windows.Forms.Label
         Me.lstVocab = New System.Windows.Forms.ListBox
-        Me.ctlClose = New System.Windows.Forms.Button
-        Me.ctlRemove = New System.Windows.Forms.Button
+        Me.btnClose = New System.Windows.Forms.Button
+        Me.btnRemove = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
-        'ctlHeader
+        'lblHeader
         '
-        Me.ctlHeader.Font = New System.Drawing.Font("Microsoft Sans Serif", 12.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.ctlHeader.Location = New System.Drawing.Point(16, 8)
-        Me.ctlHeader.Name = "ctlHeader"
-        Me.ctlHeader.Size = New System.Drawing.Size(312, 24)
-        Me.ctlHeader.TabIndex = 0
-        Me.ctlHeader.Text = "Vocabulaire utilisateur :  "
+        Me.lblHeader.Font = New System.Drawing.Font("Microsoft Sans Serif", 12.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblHeader.Location = New System.Drawing.Point(16, 8)
+        Me.lblHeader.Name = "lblHeader"
+        Me.lblHeader.Size = New System.Drawing.Size(312, 24)
+        Me.lblHeader.TabIndex = 0
+        Me.lblHeader.Text = "Vocabulaire utilisateur :  "
         '
         'lstVocab
         '
@@ -50,30 +50,30 @@ Partial Class UserDic
         Me.lstVocab.Size = New System.Drawing.Size(288, 344)
         Me.lstVocab.TabIndex = 1
         '
-        'ctlClose
+        'btnClose
         '
-        Me.ctlClose.Location = New System.Drawing.Point(208, 408)
-        Me.ctlClose.Name = "ctlClose"
-        Me.ctlClose.Size = New System.Drawing.Size(112, 48)
-        Me.ctlClose.TabIndex = 3
-        Me.ctlClose.Text = "Fermer"
+        Me.btnClose.Location = New System.Drawing.Point(208, 408)
+        Me.btnClose.Name = "btnClose"
+        Me.btnClose.Size = New System.Drawing.Size(112, 48)
+        Me.btnClose.TabIndex = 3
+        Me.btnClose.Text = "Fermer"
         '
-        'ctlRemove
+        'btnRemove
         '
-        Me.ctlRemove.Location = New System.Drawing.Point(40, 408)
-        Me.ctlRemove.Name = "ctlRemove"
-        Me.ctlRemove.Size = New System.Drawing.Size(112, 48)
-        Me.ctlRemove.TabIndex = 4
-        Me.ctlRemove.Text = "Supprimer les mots selectionnés"
+        Me.btnRemove.Location = New System.Drawing.Point(40, 408)
+        Me.btnRemove.Name = "btnRemove"
+        Me.btnRemove.Size = New System.Drawing.Size(112, 48)
+        Me.btnRemove.TabIndex = 4
+        Me.btnRemove.Text = "Supprimer les mots selectionnés"
         '
         'UserDic
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(352, 482)
-        Me.Controls.Add(Me.ctlRemove)
-        Me.Controls.Add(Me.ctlClose)
+        Me.Controls.Add(Me.btnRemove)
+        Me.Controls.Add(Me.btnClose)
         Me.Controls.Add(Me.lstVocab)
-        Me.Controls.Add(Me.ctlHeader)
+        Me.Controls.Add(Me.lblHeader)
         Me.Name = "UserDic"
         Me.Text = "Gestion du vocabulaire"
         Me.ResumeLayout(False)

@@ -15,7 +15,7 @@ Friend Class UserDic
         'This call is required by the Windows Form Designer.
         InitializeComponent()
 
-        AddHandler ctlRemove.Click, AddressOf btnRemove_Click
+        AddHandler btnRemove.Click, AddressOf btnRemove_Click
     End Sub
 
 #End Region
@@ -33,11 +33,11 @@ Friend Class UserDic
         ' Keeps the dialog above the calling window until the close button clears it again.
         Me.TopMost = True
 
-        AddHandler ctlRemove.Click, AddressOf btnRemove_Click
+        AddHandler btnRemove.Click, AddressOf btnRemove_Click
     End Sub
 
 
-    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ctlClose.Click
+    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
         Me.TopMost = False
         Me.Close()
     End Sub
@@ -68,15 +68,15 @@ Friend Class UserDic
         ' Any language other than "fr" or "de" keeps the French texts set by the designer.
         If Lang = "fr" Then
             Me.Text = "Gestion du vocabulaire"
-            Me.ctlHeader.Text = "Vocabulaire utilisateur:"
-            Me.ctlRemove.Text = "Enlever les mots selectionnés"
-            Me.ctlClose.Text = "Fermer"
+            Me.lblHeader.Text = "Vocabulaire utilisateur:"
+            Me.btnRemove.Text = "Enlever les mots selectionnés"
+            Me.btnClose.Text = "Fermer"
         End If
         If Lang = "de" Then
             Me.Text = "Wortschatzsverwaltung"
-            Me.ctlHeader.Text = "Benutzerwortschatz verwalten"
-            Me.ctlRemove.Text = "Ausgewählte Wörter löschen"
-            Me.ctlClose.Text = "Schließen"
+            Me.lblHeader.Text = "Benutzerwortschatz verwalten"
+            Me.btnRemove.Text = "Ausgewählte Wörter löschen"
+            Me.btnClose.Text = "Schließen"
         End If
     End Sub
 

@@ -20,9 +20,9 @@ Public Class DialogTests
                 Listed = Dialog.lstVocab.Items.Cast(Of String).ToArray
                 Dialog.lstVocab.SelectedItem = "zoulou"
                 UserModelTests.CloseNextMessageBox()
-                Dialog.ctlRemove.PerformClick()
+                Dialog.btnRemove.PerformClick()
                 Left = Dialog.lstVocab.Items.Cast(Of String).ToArray
-                Dialog.ctlClose.PerformClick()
+                Dialog.btnClose.PerformClick()
             End Sub
         Driver.Start()
         Predictor.ShowUserVocabulary()
