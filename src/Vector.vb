@@ -58,25 +58,25 @@ Class Vector
     ''' Returns a new vector and leaves both operands unchanged; throws when the lengths differ.
     ''' </summary>
     Public Function Add(ByVal Arg2 As Vector) As Vector
-        Dim Arg1 As Integer
+        Dim i As Integer
         Dim Result As New Vector(NumDims)
         If (NumDims <> Arg2.NumDims) Then
             Throw New ArgumentException("Vector dimensions don't match in function Add().")
         End If
-        For Arg1 = 0 To NumDims - 1
-            Result.mFields(Arg1) = mFields(Arg1) + Arg2.mFields(Arg1)
-        Next Arg1
+        For i = 0 To NumDims - 1
+            Result.mFields(i) = mFields(i) + Arg2.mFields(i)
+        Next i
         Return Result
     End Function
     Public Function Subtract(ByVal Arg2 As Vector) As Vector
-        Dim Arg1 As Integer
+        Dim i As Integer
         Dim Result As New Vector(NumDims)
         If (NumDims <> Arg2.NumDims) Then
             Throw New ArgumentException("Vector dimensions don't match in function Subtract().")
         End If
-        For Arg1 = 0 To NumDims - 1
-            Result.mFields(Arg1) = mFields(Arg1) - Arg2.mFields(Arg1)
-        Next Arg1
+        For i = 0 To NumDims - 1
+            Result.mFields(i) = mFields(i) - Arg2.mFields(i)
+        Next i
         Return Result
     End Function
 
@@ -84,14 +84,14 @@ Class Vector
     ''' The sum is kept in Single, unlike VLength.
     ''' </summary>
     Public Function Dotproduct(ByVal Arg2 As Vector) As Single
-        Dim Arg1 As Integer
+        Dim i As Integer
         Dim Result As Single = 0.0
         If (NumDims <> Arg2.NumDims) Then
             Throw New ArgumentException("Vector dimensions don't match in function Dotproduct().")
         End If
-        For Arg1 = 0 To NumDims - 1
-            Result += (mFields(Arg1) * Arg2.mFields(Arg1))
-        Next Arg1
+        For i = 0 To NumDims - 1
+            Result += (mFields(i) * Arg2.mFields(i))
+        Next i
         Return Result
     End Function
 
