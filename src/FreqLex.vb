@@ -122,9 +122,8 @@ Friend Class FreqLex
         Dim id As Integer = MyBase.Add(item, added)
 
         If added AndAlso mSorted AndAlso mSortOnFrequencies Then
-            Dim i As Integer = id
-            mIndexToRank(id) = i
-            mRankToIndex(i) = id
+            mIndexToRank(id) = id
+            mRankToIndex(id) = id
         End If
 
         ' frequency is converted to Boolean, so the default 0 skips the update and any

@@ -173,12 +173,10 @@ Friend Class SWpredictor
         Return PredWords
     End Function
     Public Sub ProcessCacheElems()
-        Dim tmpElem As New Cache.CacheElem
         For Each CurrElem As Cache.CacheElem In mCache.Container
-            tmpElem = CurrElem
             ' IDs of 0 and below are never boosted.
-            If tmpElem.WordID > 0 Then
-                Probs(tmpElem.WordID) += mCache.CFactor
+            If CurrElem.WordID > 0 Then
+                Probs(CurrElem.WordID) += mCache.CFactor
                 CheckSum += mCache.CFactor 'Include Lambda_cache
             End If
         Next
@@ -398,7 +396,7 @@ Friend Class SWpredictor
         Next
         ' QuickSort reorders Probs in place. After it, Probs no longer indexes by word ID until
         ' the probabilities are recomputed.
-        QuickSort(Probs, IDssortedbyProb, 0, CType(IDssortedbyProb.Length - 1, Long))
+        QuickSort(Probs, IDssortedbyProb, 0, IDssortedbyProb.Length - 1)
         Return IDssortedbyProb
     End Function
     Friend Function GetSortedWords() As String()
@@ -532,22 +530,18 @@ Friend Class SWpredictor
         mSemCache = New SemCache(CacheSize, mSemPredictor, LanguageModel.Unigrams)
     End Sub
     Public Sub ProcessSemCacheElems()
-        Dim tmpElem As New SemCache.CacheElem
         ' The first enumerated element gets the highest position and the last gets 0, which sets
         ' each element's decay factor.
         Dim CachePosition As Integer = mSemCache.Container.Count - 1
         Dim ProbIncrease As Single
         For Each CurrElem As SemCache.CacheElem In mSemCache.Container
-            tmpElem = CurrElem
-            If tmpElem.WordID > 0 Then
-                Dim CacheWord As String
-                CacheWord = tmpElem.Word
-                If SW2SemLookup(tmpElem.WordID) >= 0 And tmpElem.Prob < 1 Then
-                    ProbIncrease = tmpElem.Prob * mSemCache.CalcDecayFactor(CachePosition) * mSemCache.MaxProb
+            If CurrElem.WordID > 0 Then
+                If SW2SemLookup(CurrElem.WordID) >= 0 And CurrElem.Prob < 1 Then
+                    ProbIncrease = CurrElem.Prob * mSemCache.CalcDecayFactor(CachePosition) * mSemCache.MaxProb
                 Else
-                    ProbIncrease = tmpElem.Prob * mSemCache.CalcDecayFactor(CachePosition) * mSemCache.MaxProb
+                    ProbIncrease = CurrElem.Prob * mSemCache.CalcDecayFactor(CachePosition) * mSemCache.MaxProb
                 End If
-                Probs(tmpElem.WordID) += ProbIncrease
+                Probs(CurrElem.WordID) += ProbIncrease
                 CheckSum += ProbIncrease 'Include Lambda_cache
             End If
             CachePosition -= 1

@@ -153,10 +153,7 @@ Friend Class SemCache
     End Function
 
     Public Function GetLambdaCache() As Single
-        Dim SumProb As Single = 0
-
-        SumProb = CacheProbSum()
-        Return SumProb
+        Return CacheProbSum()
     End Function
 
     ''' <summary>

@@ -255,7 +255,7 @@ Partial Friend Class UserPredictor
                 ' frequency, over the frequencies of the words not yet covered.
                 uLMUniProb = CType(uShrinkingFact * Me.LanguageModel.Unigrams.mFrequencies(Vi) / UnigramsSum, Single)
                 mProbs(Vi) = uLMUniProb
-                uSumOfProbs += CType(uLMUniProb, Single)
+                uSumOfProbs += uLMUniProb
             End If
         Next
         If LanguageModel.Unigrams.GetCount > 0 Then
@@ -269,28 +269,28 @@ Partial Friend Class UserPredictor
 
     Default Public ReadOnly Property GetFreqbyWord(ByVal Word As String) As Integer
         Get
-            Return CType(LanguageModel.Unigrams(LanguageModel.Unigrams.IndexOf(Word)), Integer)
+            Return LanguageModel.Unigrams(LanguageModel.Unigrams.IndexOf(Word))
         End Get
     End Property
 
     Public ReadOnly Property GetFreqbyID(ByVal ID As Integer) As Integer
         Get
-            Return CType(LanguageModel.Unigrams(ID), Integer)
+            Return LanguageModel.Unigrams(ID)
         End Get
     End Property
 
 
     Public Function GetProbforWord(ByVal PredWord As String) As Single
         Dim PredID As Integer = LanguageModel.Unigrams.IndexOf(PredWord)
-        Dim UserProb As Double
+        Dim UserProb As Single
         If PredID > -1 Then
             ' Probs is indexed by unigram id as of the last ProcessProbabilities call, so that
             ' call must follow any growth of the vocabulary.
-            UserProb = CType(Probs(PredID), Double)
+            UserProb = Probs(PredID)
         Else
             UserProb = 0
         End If
-        Return CType(UserProb, Single)
+        Return UserProb
     End Function
 
     Public Function GetUserVocab() As String()

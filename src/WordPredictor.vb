@@ -45,18 +45,15 @@ Public Class WordPredictor
         If Not File.Exists(languageModelFileName) Then Throw New FileNotFoundException("File 'FILE' not found.".Replace("FILE", languageModelFileName))
         If Not File.Exists(userLanguageModelFileName) Then Throw New FileNotFoundException("File 'FILE' not found.".Replace("FILE", userLanguageModelFileName))
 
-        Dim loadedPredictor As SWpredictor
         Try
-            Dim dummy As String = ""
             ' The predictor is always created with the language "fr".
-            loadedPredictor = New SWpredictor(languageModelFileName, userLanguageModelFileName, userTextsFileName, dummy, "fr")
+            _predictor = New SWpredictor(languageModelFileName, userLanguageModelFileName, userTextsFileName, "", "fr")
         Catch ex As Exception
             ' Every load failure becomes this generic exception, and the original exception is not
             ' attached as the inner one.
             Throw New Exception("Loading error.")
         End Try
 
-        _predictor = loadedPredictor
         _filterAlreadyShownWords = True
 
         _userPredictorOn = True
@@ -85,14 +82,12 @@ Public Class WordPredictor
         If Not File.Exists(semanticWordsFileName) Then Throw New FileNotFoundException("File 'FILE' not found.".Replace("FILE", semanticWordsFileName))
         If Not File.Exists(semanticLambdasFileName) Then Throw New FileNotFoundException("File 'FILE' not found.".Replace("FILE", semanticLambdasFileName))
 
-        Dim loadedPredictor As SWpredictor
         Try
-            Dim dummy As String = ""
-            loadedPredictor = New SWpredictor( _
+            _predictor = New SWpredictor( _
                 languageModelFileName, _
                 userLanguageModelFileName, _
                 userTextsFileName, _
-                dummy, _
+                "", _
                 "fr", _
                 semanticMatrixFileName, _
                 semanticWordsFileName, _
@@ -101,7 +96,6 @@ Public Class WordPredictor
             Throw New Exception("Loading error.")
         End Try
 
-        _predictor = loadedPredictor
         _filterAlreadyShownWords = True
 
         _userPredictorOn = True
@@ -125,15 +119,10 @@ Public Class WordPredictor
         If contextParts.Length > 0 Then currentWord = contextParts(contextParts.Length - 1)
 
         ' Flags are read at each call, so changing them takes effect on the next prediction.
-        Dim useUserPredictor As Boolean = Me._userPredictorOn
-        Dim useSemanticPredictor As Boolean = Me._semPredictorOn
-        Dim filterContextWords As Boolean = Me._filterAlreadyShownWords
-        Dim maxFiltered As Integer = -1
-
         Dim words() As String = _
             _predictor.GetWordsforContext( _
-                context, count, False, useUserPredictor, _
-                useSemanticPredictor, filterContextWords, maxFiltered _
+                context, count, False, _userPredictorOn, _
+                _semPredictorOn, _filterAlreadyShownWords, -1 _
             )
 
         ' These fields are updated only after GetWordsforContext returns, so if it throws they
