@@ -349,17 +349,17 @@ Friend Class SWpredictor
     End Property
     Public Function GetUserVocabulary() As String()
         Dim Counter As Integer = 0
-        Dim UOLV(), StoreWord() As String
+        Dim UserVocab(), StoreWord() As String
         Dim StoreID As Integer
         ReDim StoreWord(0)
-        UOLV = UP.GetUserVocab
-        For i As Integer = 0 To UOLV.Length - 1
-            StoreID = LanguageModel.Unigrams.IndexOf(UOLV(i))
+        UserVocab = UP.GetUserVocab
+        For i As Integer = 0 To UserVocab.Length - 1
+            StoreID = LanguageModel.Unigrams.IndexOf(UserVocab(i))
             ' This skips base words and words not found (-1), so only user-only words are
             ' returned. If there are none, the result is one Nothing element.
             If StoreID < OrigSize Then Continue For
             ReDim Preserve StoreWord(Counter)
-            StoreWord(Counter) = UOLV(i)
+            StoreWord(Counter) = UserVocab(i)
             Counter += 1
         Next
         Return StoreWord
