@@ -98,7 +98,7 @@ Friend Class Predictor
     Public Function GetWordsforContext(ByVal Context As String, ByVal Count As Int32) As String()
         Dim mContexts(0) As String
         mContexts = ParseContext(Context, MaxOrder) 'extract list of ngram words
-        Dim mContext As String = mContexts(0)
+        Dim CurrentWord As String = mContexts(0)
         ' The longest context is compared, so a change further back with the same last word
         ' computes the scores again.
         If LastContext <> mContexts(mContexts.Length - 1) Then 'only process if the context is different from last (to save cpu time)
@@ -120,7 +120,7 @@ Friend Class Predictor
             End Try
         End If
         ' The word being typed is the prefix that candidates must start with.
-        Dim stringList As String() = GetWordList(Count, mContext)
+        Dim stringList As String() = GetWordList(Count, CurrentWord)
         Return stringList
     End Function
 

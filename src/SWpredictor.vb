@@ -96,7 +96,7 @@ Friend Class SWpredictor
         End If
         Dim ContextandPredWord(0) As String
         ContextandPredWord = ParseContext(Context, MaxOrder)
-        Dim ContextWords As String = ContextandPredWord(0)
+        Dim CurrentWord As String = ContextandPredWord(0)
         ' Probabilities are only recomputed when the context changes; otherwise the previous
         ' Probs are reused.
         If LastContext <> ContextandPredWord(ContextandPredWord.Length - 1) Then 'If the context has changed
@@ -140,12 +140,12 @@ Friend Class SWpredictor
                 ResetContextVector()
             End If
         End If
-        Dim PredWords() As String = GetWordList(Count, ContextWords, Filter, -1)
+        Dim PredWords() As String = GetWordList(Count, CurrentWord, Filter, -1)
 
         ' Words already offered are filtered out, so repeated calls for the same context show new
         ' candidates. An empty context starts from the snapshot again.
         If FilterASW Then
-            If ContextWords = "" Then
+            If CurrentWord = "" Then
                 Filter = CType(OrigFilter.Clone, Hashtable)
                 AddToFilter(PredWords)
             Else
