@@ -60,7 +60,7 @@ Friend Class Sorting
       iStack(0) = rowMin
       jStack(0) = rowMax
       newlyMap1(0) = True
-      ' Only read once iq > j, and iq only passes j just before 127 sets it.
+      ' Only read once iq > j, and iq only passes j just before i0Value is set below.
       i0Value = Nothing
       Do While (ahead > 0)
          n += 1
