@@ -221,20 +221,7 @@ Friend Class SemCache
     End Function
 
     Public Sub ReadInNN(ByVal Filename As String, ByVal Sem2SW As Hashtable)
-        Dim SList As New Hashtable
-        Dim Temp As String
-
-        Using NNS As New System.IO.StreamReader(Filename, System.Text.Encoding.GetEncoding(1252))
-            Do While NNS.Peek <> -1
-                Temp = NNS.ReadLine()
-                If Temp <> "" Then
-                    Dim lTemp As String = Temp.Trim
-                    If Not SList.ContainsKey(lTemp) Then SList.Add(lTemp, "1")
-                    Temp = UCfirst(lTemp)
-                    If Not SList.ContainsKey(Temp) Then SList.Add(Temp, "1")
-                End If
-            Loop
-        End Using
+        LoadStoplist(Filename, System.Text.Encoding.GetEncoding(1252))
     End Sub
 
     Public Function ParseNNLine(ByVal Line As String, ByRef key As String) As Hashtable
